@@ -379,7 +379,7 @@ Imports VB = Microsoft.VisualBasic
         If (lret > 0) Then
             ' The buffer is padded with spaces, so the text is cut at the first NUL written by the
             ' API before trimming.
-            sResult = Trim(Left(sTmp, InStr(sTmp, Chr$(0)) - 1))
+            sResult = Trim(Left(sTmp, InStr(sTmp, Chr(0)) - 1))
             ' A literal backslash-n in the INI value becomes a line break.
             sResultout = Replace(sResult, "\n", vbCrLf)
         Else
@@ -417,7 +417,7 @@ Imports VB = Microsoft.VisualBasic
         sTmp = Space(1024)
         lret = OBSALINGetPrivateProfileString(IniSection, IniKey, "", sTmp, Len(sTmp), IniFile)
         If (lret > 0) Then
-            sResult = Trim(Left(sTmp, InStr(sTmp, Chr$(0)) - 1))
+            sResult = Trim(Left(sTmp, InStr(sTmp, Chr(0)) - 1))
             sResultout = Replace(sResult, "\n", vbCrLf)
         Else
             sResultout = Replace(sDefault, "\n", vbCrLf)
@@ -552,8 +552,8 @@ Imports VB = Microsoft.VisualBasic
         Dim sFile As String
         Dim lastBack As IO.StreamWriter
         sFile = System.IO.Path.GetTempPath()
-        If InStr(sFile, Chr$(0)) > 0 Then
-            sFile = Left(sFile, InStr(sFile, Chr$(0)) - 1)
+        If InStr(sFile, Chr(0)) > 0 Then
+            sFile = Left(sFile, InStr(sFile, Chr(0)) - 1)
         End If
         sFile = sFile + "ZalteVex.log"
         lastBack = New IO.StreamWriter(sFile)

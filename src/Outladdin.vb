@@ -136,7 +136,7 @@ Public Class Outladdin
         w_log("Uninit application")
 
         w_log("Close log file")
-        dfile.Close()
+        If Not dfile Is Nothing Then dfile.Close()
 
 
     End Sub

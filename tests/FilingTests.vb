@@ -1,0 +1,142 @@
+''' <summary>J7 to J12, and the mistakes that the filing code checks.</summary>
+Public Class FilingTests
+    Private Const Prefs As String = "HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise"
+    Private ReadOnly attachment As String = Path.Combine(Path.GetTempPath(), "notes.txt")
+
+    Public Sub New()
+        File.WriteAllText(attachment, "attached text")
+    End Sub
+
+    <Theory>
+    <InlineData("ArchivTransfer", "archive", "0", "0")>
+    <InlineData("IntrayTransfer", "intray", "8", "0")>
+    <InlineData("AutoTransfer", "autosave", "8", "1")>
+    Public Sub TransferFilesEachSelectedItem(ByVal button As String, ByVal mode As String, ByVal flag As String, ByVal saveAsEml As String)
+        Using host As New Host(flag, "[A]")
+            Registry.SetValue(Host.Macros, "Outlook_SaveAsEml", saveAsEml)
+            host.Connect()
+            host.Mail("Offer", attachment)
+            host.Mail("Invoice")
+            CallByName(host.Addin, button, CallType.Method, New Control("button"))
+
+            Dim filed As String() = host.Filed(mode)
+            Assert.Equal(2, filed.Length)
+            Dim item As String = Path.Combine(filed(0), If(saveAsEml = "1", "OutlookItem.eml", "OutlookItem.msg"))
+            Assert.Contains("Subject: Offer", File.ReadAllText(item))
+            If saveAsEml = "1" Then Assert.Contains("Content-Type: text/plain", File.ReadAllText(item))
+            Assert.Equal("attached text", File.ReadAllText(Path.Combine(filed(0), "ObsalinMailAttachment_1.dat")))
+            Assert.Contains("""fileName"": ""notes.txt""", File.ReadAllText(Path.Combine(filed(0), "ObsalinMailAttachment_1.json")))
+            Assert.False(File.Exists(Path.Combine(filed(1), "ObsalinMailAttachment_1.dat")))
+            Dim subjects As String() = host.Folder("Inbox").Items.Cast(Of Outlook.MailItem)().Select(Function(m) m.Subject).ToArray()
+            Assert.Equal(If(flag = "8", {}, {"[A] Offer", "[A] Invoice"}), subjects)
+            Assert.True(host.Served("activate: Inbox - Mailbox - Outlook | outlook |"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SearchTakesTheReadingPaneTextAndTheFirstEntryID()
+        Using host As New Host()
+            host.Connect()
+            Dim first As Outlook.MailItem = host.Mail("Offer")
+            host.App.ActiveExplorer().SelectedText = New String("x"c, 150)
+            host.Addin.StartSearch(New Control("ButtonSearch"))
+            Assert.True(host.Served("search """ & New String("x"c, 100) & """: "))
+            host.Mail("Invoice")
+            host.App.ActiveExplorer().SelectedText = "x"
+            host.Addin.StartSearch(New Control("ButtonSearch"))
+            Assert.True(host.Served("search """" with EntryID " & first.EntryID & ": "))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ConfigurationIsShownAndReadBeforeTheNextTransfer()
+        Using host As New Host("72", "[P]")
+            host.Connect()
+            host.Addin.ShowConfigDlg(New Control("ButtonCfg"))
+            Assert.True(host.Served("configuration: opens the configuration dialog"))
+            Dim first As Outlook.MailItem = host.Mail("Offer")
+            host.Addin.ArchivTransfer(New Control("ButtonTransfer"))
+            Assert.Equal("1", Registry.GetValue(Host.Macros, "Outlook_SaveSentMail", ""))
+            Assert.Null(first.Parent)
+
+            host.Client.Flag = "0"
+            host.Addin.ShowConfigDlg(New Control("ButtonCfg"))
+            host.App.ActiveExplorer().ClearSelection()
+            Dim second As Outlook.MailItem = host.Mail("Invoice")
+            host.Addin.ArchivTransfer(New Control("ButtonTransfer"))
+            Assert.Equal("0", Registry.GetValue(Host.Macros, "Outlook_SaveSentMail", ""))
+            Assert.Equal("[P] Invoice", second.Subject)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SentMailIsFiledFromSentItemsAndAdditionalFolders()
+        Using host As New Host("64")
+            host.App.GetNamespace("MAPI").Folders("Mailbox").Folders.Add("Sent Archive")
+            Registry.SetValue(Host.Macros, "Outlook_SaveSentMail", "1")
+            Registry.SetValue(Host.Macros, "AdditionalSentMail_FolderPath", "\\Mailbox\Sent Archive")
+            host.Connect()
+            host.NewMail("Offer").Send()
+            host.NewMail("Invoice").Move(host.Folder("Sent Archive"))
+            Assert.Equal(2, host.Filed("autosave").Length)
+            Assert.Equal(2, host.Log.ToString().Split(ChrW(10)).Count(Function(line) line.Contains("(folderSentMail), item 1 of 1")))
+            Assert.True(host.Served("activate: Inbox - Mailbox - Outlook | outlook | autosavesentmail"))
+
+            Registry.SetValue(Host.Macros, "Outlook_SaveSentMail", "0")
+            host.NewMail("Reminder").Send()
+            Assert.Equal(2, host.Filed("autosave").Length)
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("", "Please activate the OBSALIN HTTP Automation Interface")>
+    <InlineData("0", "Please start the Java Client")>
+    <InlineData("nothing answers", "Please start the Java Client")>
+    Public Sub TransferStopsWhenTheClientCannotBeReached(ByVal port As String, ByVal message As String)
+        Using host As New Host()
+            host.Connect()
+            host.Mail("Offer")
+            Registry.SetValue(Prefs, "socketserverport", If(port = "nothing answers", CStr(Host.FreePort()), port))
+            host.Addin.ArchivTransfer(New Control("ButtonTransfer"))
+            Assert.Contains(message, host.Dialogs.Shown)
+            Assert.Empty(host.Filed("archive"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReplyThatIsNotOkIsShownAndEndsTheTransfer()
+        Using host As New Host()
+            host.Client.Repository = attachment
+            host.Connect()
+            host.Mail("Offer")
+            host.Mail("Invoice")
+            host.Addin.ArchivTransfer(New Control("ButtonTransfer"))
+            Assert.Contains("Error filing to the archive, return value = ERROR|cannot file into the repository", host.Dialogs.Shown)
+            Assert.Equal(1, host.Log.ToString().Split(ChrW(10)).Count(Function(line) line.StartsWith("archive: cannot file")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SelectionChecks()
+        Using host As New Host("0", "[A]")
+            host.Connect()
+            For i As Integer = 1 To 201
+                host.Mail("Mail " & i)
+            Next
+            host.Addin.ArchivTransfer(New Control("ButtonTransfer"))
+            Assert.Contains("(200)", host.Dialogs.Shown)
+            Assert.Contains(" 201", host.Dialogs.Shown)
+            Assert.Empty(host.Filed("archive"))
+
+            host.App.ActiveExplorer().ClearSelection()
+            Registry.SetValue(Host.Macros, "Outlook_DoNotSavePrefixMails", "1")
+            host.Mail("[A] Offer")
+            host.App.ActiveExplorer().AddToSelection(host.Folder("Inbox"))
+            host.Mail("Invoice")
+            host.Addin.ArchivTransfer(New Control("ButtonTransfer"))
+            Assert.Contains("Archive Transfer: The transfer of the document 'Folder' will not supported", host.Dialogs.Shown)
+            Assert.Single(host.Filed("archive"))
+            Assert.Contains("Subject: Invoice", File.ReadAllText(Path.Combine(host.Filed("archive")(0), "OutlookItem.msg")))
+        End Using
+    End Sub
+End Class
