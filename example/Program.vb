@@ -27,9 +27,6 @@ Module Program
             Console.Error.WriteLine("usage: ZalteVex.Example ribbon|archive|intray|autotransfer|search|config|send|move <folder> [--text ""...""] <mail file>...")
             Return 2
         End If
-        ' Under Mono, a message box on a pool thread would leave its Windows Forms context on that
-        ' thread, and Mono's HttpWebRequest (behind WinHttp's stand-in) would post its continuations there.
-        Windows.Forms.WindowsFormsSynchronizationContext.AutoInstall = False
         Dim app As New Outlook.Application()
         Dim store As Outlook.Folder = app.GetNamespace("MAPI").Folders("Mailbox")
         Dim text As String = ""

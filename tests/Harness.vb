@@ -25,12 +25,6 @@ Public Class Host
     Private custom As Array = New Object() {}
     Private started, connected As Boolean
 
-    Shared Sub New()
-        ' Under Mono, a message box on a pool thread would leave its Windows Forms context on that
-        ' thread, and Mono's HttpWebRequest would post its continuations there.
-        WindowsFormsSynchronizationContext.AutoInstall = False
-    End Sub
-
     Public Sub New(Optional ByVal flag As String = "0", Optional ByVal prefix As String = "", Optional ByVal startClient As Boolean = True)
         ClearRegistry()
         Dim repository As String = Path.Combine(Path.GetTempPath(), "ZalteVexTests", Guid.NewGuid().ToString("N"))

@@ -1,11 +1,13 @@
-' Stand-in for WinHTTP's COM request object (WinHttp.WinHttpRequest): real HTTP through .NET's own
-' HttpWebRequest. Send starts the request; WaitForResponse waits for it, gives False on a time-out
-' and raises the connection's error, as the COM object does.
+' Stand-in for WinHTTP's COM request object (WinHttp.WinHttpRequest): real HTTP/1.0 over .NET's own
+' TcpClient. Send starts the request; WaitForResponse waits for it, gives False on a time-out and
+' raises the connection's error, as the COM object does.
 
 Namespace WinHttp
 
     Public Class WinHttpRequest
-        Private request As HttpWebRequest
+        Private method As String
+        Private target As Uri
+        Private connection As Sockets.TcpClient
         Private pending As Task(Of String)
 
         Public Sub SetTimeouts(ByVal ResolveTimeout As Integer, ByVal ConnectTimeout As Integer, ByVal SendTimeout As Integer, ByVal ReceiveTimeout As Integer)
@@ -13,27 +15,33 @@ Namespace WinHttp
         End Sub
 
         Public Sub Open(ByVal Method As String, ByVal Url As String, Optional ByVal Async As Boolean = False)
-            request = CType(WebRequest.Create(Url), HttpWebRequest)
-            request.Method = Method
-            request.Proxy = Nothing
-            request.Timeout = System.Threading.Timeout.Infinite
+            Me.method = Method
+            target = New Uri(Url)
             pending = Nothing
         End Sub
 
         Public Sub Send()
-            Dim req As HttpWebRequest = request
-            pending = Task.Run(Function() Fetch(req))
+            Dim client As New Sockets.TcpClient()
+            connection = client
+            Dim request As String = method & " " & target.PathAndQuery & " HTTP/1.0" & vbCrLf & "Host: " & target.Authority & vbCrLf & vbCrLf
+            pending = Task.Run(Function() Fetch(client, target, request))
         End Sub
 
-        Private Shared Function Fetch(ByVal req As HttpWebRequest) As String
-            Dim response As WebResponse
-            Try
-                response = req.GetResponse()
-            Catch ex As WebException When ex.Response IsNot Nothing
-                response = ex.Response
-            End Try
-            Using reader As New StreamReader(response.GetResponseStream())
-                Return reader.ReadToEnd()
+        ''' <summary>
+        ''' Blocking socket calls only: under Mono, HttpWebRequest's own continuations could be posted
+        ''' to the Windows Forms context that a message box leaves on a pool thread, and never run.
+        ''' </summary>
+        Private Shared Function Fetch(ByVal client As Sockets.TcpClient, ByVal target As Uri, ByVal request As String) As String
+            Using client
+                client.Connect(target.Host, target.Port)
+                Dim stream As Sockets.NetworkStream = client.GetStream()
+                Dim bytes As Byte() = Text.Encoding.ASCII.GetBytes(request)
+                stream.Write(bytes, 0, bytes.Length)
+                Using received As New MemoryStream()
+                    stream.CopyTo(received)
+                    Dim response As String = Text.Encoding.UTF8.GetString(received.ToArray())
+                    Return response.Substring(response.IndexOf(vbCrLf & vbCrLf) + 4)
+                End Using
             End Using
         End Function
 
@@ -54,7 +62,7 @@ Namespace WinHttp
         End Property
 
         Public Sub Abort()
-            If request IsNot Nothing Then request.Abort()
+            If connection IsNot Nothing Then connection.Close()
         End Sub
     End Class
 
