@@ -5,16 +5,17 @@
 ' usage: ZalteVex.Example <command> [--text "..."] <mail file>...
 '   ribbon | archive | intray | autotransfer | search | config | send | move <folder>
 ' A mail file: "Subject: ..." first, any "Attachment: <path>" lines, an empty line, the body.
-Module Program
 
-    ''' <summary>The ribbon control that Office hands to each callback.</summary>
-    Private Class Control
-        Implements IRibbonControl
-        Public ReadOnly Property Id As String Implements IRibbonControl.Id
-        Public Sub New(ByVal id As String)
-            Me.Id = id
-        End Sub
-    End Class
+''' <summary>The ribbon control that Office hands to each callback.</summary>
+Public Class RibbonControl
+    Implements IRibbonControl
+    Public ReadOnly Property Id As String Implements IRibbonControl.Id
+    Public Sub New(ByVal id As String)
+        Me.Id = id
+    End Sub
+End Class
+
+Module Program
 
     Private ReadOnly Buttons As New Dictionary(Of String, String) From {
         {"archive", "ButtonTransfer"}, {"intray", "ButtonIntray"}, {"autotransfer", "ButtonAutoTransfer"},
@@ -85,7 +86,7 @@ Module Program
 
     ''' <summary>Calls the add-in's member that the XML names for the callback, as Office does.</summary>
     Private Function CallBack(ByVal addin As Object, ByVal element As XElement, ByVal name As String) As Object
-        Return CallByName(addin, element.Attribute(name).Value, CallType.Method, New Control(element.Attribute("id").Value))
+        Return CallByName(addin, element.Attribute(name).Value, CallType.Method, New RibbonControl(element.Attribute("id").Value))
     End Function
 
     Private Function ReadMail(ByVal app As Outlook.Application, ByVal file As String) As Outlook.MailItem

@@ -17,7 +17,7 @@ Public Class FilingTests
             host.Connect()
             host.Mail("Offer", attachment)
             host.Mail("Invoice")
-            CallByName(host.Addin, button, CallType.Method, New Control("button"))
+            CallByName(host.Addin, button, CallType.Method, New RibbonControl("button"))
 
             Dim filed As String() = host.Filed(mode)
             Assert.Equal(2, filed.Length)
@@ -39,11 +39,11 @@ Public Class FilingTests
             host.Connect()
             Dim first As Outlook.MailItem = host.Mail("Offer")
             host.App.ActiveExplorer().SelectedText = New String("x"c, 150)
-            host.Addin.StartSearch(New Control("ButtonSearch"))
+            host.Addin.StartSearch(New RibbonControl("ButtonSearch"))
             Assert.True(host.Served("search """ & New String("x"c, 100) & """: "))
             host.Mail("Invoice")
             host.App.ActiveExplorer().SelectedText = "x"
-            host.Addin.StartSearch(New Control("ButtonSearch"))
+            host.Addin.StartSearch(New RibbonControl("ButtonSearch"))
             Assert.True(host.Served("search """" with EntryID " & first.EntryID & ": "))
         End Using
     End Sub
@@ -52,18 +52,18 @@ Public Class FilingTests
     Public Sub ConfigurationIsShownAndReadBeforeTheNextTransfer()
         Using host As New Host("72", "[P]")
             host.Connect()
-            host.Addin.ShowConfigDlg(New Control("ButtonCfg"))
+            host.Addin.ShowConfigDlg(New RibbonControl("ButtonCfg"))
             Assert.True(host.Served("configuration: opens the configuration dialog"))
             Dim first As Outlook.MailItem = host.Mail("Offer")
-            host.Addin.ArchivTransfer(New Control("ButtonTransfer"))
+            host.Addin.ArchivTransfer(New RibbonControl("ButtonTransfer"))
             Assert.Equal("1", Registry.GetValue(Host.Macros, "Outlook_SaveSentMail", ""))
             Assert.Null(first.Parent)
 
             host.Client.Flag = "0"
-            host.Addin.ShowConfigDlg(New Control("ButtonCfg"))
+            host.Addin.ShowConfigDlg(New RibbonControl("ButtonCfg"))
             host.App.ActiveExplorer().ClearSelection()
             Dim second As Outlook.MailItem = host.Mail("Invoice")
-            host.Addin.ArchivTransfer(New Control("ButtonTransfer"))
+            host.Addin.ArchivTransfer(New RibbonControl("ButtonTransfer"))
             Assert.Equal("0", Registry.GetValue(Host.Macros, "Outlook_SaveSentMail", ""))
             Assert.Equal("[P] Invoice", second.Subject)
         End Using
@@ -97,7 +97,7 @@ Public Class FilingTests
             host.Connect()
             host.Mail("Offer")
             Registry.SetValue(Prefs, "socketserverport", If(port = "nothing answers", CStr(Host.FreePort()), port))
-            host.Addin.ArchivTransfer(New Control("ButtonTransfer"))
+            host.Addin.ArchivTransfer(New RibbonControl("ButtonTransfer"))
             Assert.Contains(message, host.Dialogs.Shown)
             Assert.Empty(host.Filed("archive"))
         End Using
@@ -110,7 +110,7 @@ Public Class FilingTests
             host.Connect()
             host.Mail("Offer")
             host.Mail("Invoice")
-            host.Addin.ArchivTransfer(New Control("ButtonTransfer"))
+            host.Addin.ArchivTransfer(New RibbonControl("ButtonTransfer"))
             Assert.Contains("Error filing to the archive, return value = ERROR|cannot file into the repository", host.Dialogs.Shown)
             Assert.Equal(1, host.Log.ToString().Split(ChrW(10)).Count(Function(line) line.StartsWith("archive: cannot file")))
         End Using
@@ -123,7 +123,7 @@ Public Class FilingTests
             For i As Integer = 1 To 201
                 host.Mail("Mail " & i)
             Next
-            host.Addin.ArchivTransfer(New Control("ButtonTransfer"))
+            host.Addin.ArchivTransfer(New RibbonControl("ButtonTransfer"))
             Assert.Contains("(200)", host.Dialogs.Shown)
             Assert.Contains(" 201", host.Dialogs.Shown)
             Assert.Empty(host.Filed("archive"))
@@ -133,7 +133,7 @@ Public Class FilingTests
             host.Mail("[A] Offer")
             host.App.ActiveExplorer().AddToSelection(host.Folder("Inbox"))
             host.Mail("Invoice")
-            host.Addin.ArchivTransfer(New Control("ButtonTransfer"))
+            host.Addin.ArchivTransfer(New RibbonControl("ButtonTransfer"))
             Assert.Contains("Archive Transfer: The transfer of the document 'Folder' will not supported", host.Dialogs.Shown)
             Assert.Single(host.Filed("archive"))
             Assert.Contains("Subject: Invoice", File.ReadAllText(Path.Combine(host.Filed("archive")(0), "OutlookItem.msg")))

@@ -1,14 +1,5 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>The ribbon control that Office hands to each callback.</summary>
-Public Class Control
-    Implements IRibbonControl
-    Public ReadOnly Property Id As String Implements IRibbonControl.Id
-    Public Sub New(ByVal id As String)
-        Me.Id = id
-    End Sub
-End Class
-
 ''' <summary>
 ''' The in-memory Outlook with ZalteVex connected as Outlook connects it, and the archive client
 ''' stand-in on a free port with a fresh repository. Each host starts from an empty registry.

@@ -17,14 +17,14 @@ Public Class RibbonTests
     <Fact>
     Public Sub LabelsFromTheClientsLanguage()
         Registry.SetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "language", "de")
-        Assert.Equal("Ablage", addin.GetLabel(New Control("ButtonTransfer")))
-        Assert.Equal("OBSALIN Suche", addin.GetScreentip(New Control("ButtonSearch")))
+        Assert.Equal("Ablage", addin.GetLabel(New RibbonControl("ButtonTransfer")))
+        Assert.Equal("OBSALIN Suche", addin.GetScreentip(New RibbonControl("ButtonSearch")))
         Registry.SetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "language", "fr")
-        Assert.Equal("Repository", addin.GetLabel(New Control("ButtonTransfer")))
-        Assert.Equal("File to OBSALIN Mailbox", addin.GetScreentip(New Control("ButtonIntray")))
+        Assert.Equal("Repository", addin.GetLabel(New RibbonControl("ButtonTransfer")))
+        Assert.Equal("File to OBSALIN Mailbox", addin.GetScreentip(New RibbonControl("ButtonIntray")))
         Host.ClearRegistry()
-        Assert.Equal("Auto Transfer", addin.GetLabel(New Control("ButtonAutoTransfer")))
-        Assert.Equal("", addin.GetLabel(New Control("mySeparator1")))
+        Assert.Equal("Auto Transfer", addin.GetLabel(New RibbonControl("ButtonAutoTransfer")))
+        Assert.Equal("", addin.GetLabel(New RibbonControl("mySeparator1")))
     End Sub
 
     <Fact>
