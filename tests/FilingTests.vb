@@ -1,6 +1,5 @@
 ''' <summary>J7 to J12, and the mistakes that the filing code checks.</summary>
 Public Class FilingTests
-    Private Const Prefs As String = "HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise"
     Private ReadOnly attachment As String = Path.Combine(Path.GetTempPath(), "notes.txt")
 
     Public Sub New()
@@ -96,7 +95,7 @@ Public Class FilingTests
         Using host As New Host()
             host.Connect()
             host.Mail("Offer")
-            Registry.SetValue(Prefs, "socketserverport", If(port = "nothing answers", CStr(Host.FreePort()), port))
+            Registry.SetValue(Host.Prefs, "socketserverport", If(port = "nothing answers", CStr(Host.FreePort()), port))
             host.Addin.ArchivTransfer(New RibbonControl("ButtonTransfer"))
             Assert.Contains(message, host.Dialogs.Shown)
             Assert.Empty(host.Filed("archive"))

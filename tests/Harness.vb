@@ -8,6 +8,7 @@ Public Class Host
     Implements IDisposable
 
     Public Const Macros As String = "HKEY_CURRENT_USER\Software\OBSALIN Digital\Macros"
+    Public Const Prefs As String = "HKEY_CURRENT_USER\" & ArchiveClient.Client.PrefsKey
     Public ReadOnly App As New Outlook.Application()
     Public ReadOnly Addin As New Connect()
     Public ReadOnly Log As New StringWriter()
@@ -92,7 +93,6 @@ End Class
 Public Class Dialogs
     Implements IDisposable
 
-    Public Property Answer As String = "OK"
     Private ReadOnly seen As New List(Of String)
     Private ReadOnly handled As New HashSet(Of Form)
     Private running As Boolean = True
@@ -127,7 +127,7 @@ Public Class Dialogs
                     seen.Add(form.Text & ": " & text)
                 End SyncLock
                 If message IsNot Nothing Then
-                    Dim button As Button = form.Controls.OfType(Of Button)().First(Function(b) b.Text = Answer OrElse Answer = "OK")
+                    Dim button As Button = form.Controls.OfType(Of Button)().First()
                     form.BeginInvoke(New Action(AddressOf button.PerformClick))
                 End If
             Next

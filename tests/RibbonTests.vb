@@ -16,10 +16,10 @@ Public Class RibbonTests
 
     <Fact>
     Public Sub LabelsFromTheClientsLanguage()
-        Registry.SetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "language", "de")
+        Registry.SetValue(Host.Prefs, "language", "de")
         Assert.Equal("Ablage", addin.GetLabel(New RibbonControl("ButtonTransfer")))
         Assert.Equal("OBSALIN Suche", addin.GetScreentip(New RibbonControl("ButtonSearch")))
-        Registry.SetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "language", "fr")
+        Registry.SetValue(Host.Prefs, "language", "fr")
         Assert.Equal("Repository", addin.GetLabel(New RibbonControl("ButtonTransfer")))
         Assert.Equal("File to OBSALIN Mailbox", addin.GetScreentip(New RibbonControl("ButtonIntray")))
         Host.ClearRegistry()
