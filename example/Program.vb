@@ -49,6 +49,13 @@ Module Program
         Dim custom As Array = New Object() {}
         DirectCast(addin, IDTExtensibility2).OnConnection(app, ext_ConnectMode.ext_cm_Startup, Nothing, custom)
         Threading.Thread.Sleep(1500)
+        ' A notice of the start-up (Debug=1) holds startfinished until it is answered.
+        If Windows.Forms.Application.OpenForms.Count > 0 Then
+            Do While Windows.Forms.Application.OpenForms.Count > 0
+                Threading.Thread.Sleep(100)
+            Loop
+            Threading.Thread.Sleep(1500)
+        End If
         Dim ui As XElement = XElement.Parse(DirectCast(addin, IRibbonExtensibility).GetCustomUI("Microsoft.Outlook.Explorer"))
 
         Select Case command

@@ -1,6 +1,7 @@
 ' Stand-in for WinHTTP's COM request object (WinHttp.WinHttpRequest): real HTTP/1.0 over .NET's own
-' TcpClient. Send starts the request; WaitForResponse waits for it, gives False on a time-out and
-' raises the connection's error, as the COM object does.
+' TcpClient. Send starts the request on a foreground thread, which keeps the process alive until
+' the reply is in; WaitForResponse waits for it, gives False on a time-out and raises the
+' connection's error, as the COM object does.
 
 Namespace WinHttp
 
@@ -24,7 +25,16 @@ Namespace WinHttp
             Dim client As New Sockets.TcpClient()
             connection = client
             Dim request As String = method & " " & target.PathAndQuery & " HTTP/1.0" & vbCrLf & "Host: " & target.Authority & vbCrLf & vbCrLf
-            pending = Task.Run(Function() Fetch(client, target, request))
+            Dim reply As New TaskCompletionSource(Of String)()
+            pending = reply.Task
+            Dim url As Uri = target
+            Call New Threading.Thread(Sub()
+                                          Try
+                                              reply.SetResult(Fetch(client, url, request))
+                                          Catch ex As Exception
+                                              reply.SetException(ex)
+                                          End Try
+                                      End Sub).Start()
         End Sub
 
         ''' <summary>
