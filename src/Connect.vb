@@ -177,14 +177,14 @@ Imports VB = Microsoft.VisualBasic
     'Here the logic for the visibility of the separators in your ribbon, can be implemented
     Public Function IsVisibleSep1(ByVal control As IRibbonControl) As Boolean
         ' Separator 1 sits between the archive button and the rest. It shows only when the archive
-        ' button shows and at least one later value is not "0".
+        ' button shows and at least one later button shows.
         Dim archiveEnabled As String = Registry.GetValue("HKEY_CURRENT_USER\Software\OBSALIN Digital\Macros", "IsVisibleArchiveBtn", "")
         Dim autoTransferEnabled As String = Registry.GetValue("HKEY_CURRENT_USER\Software\OBSALIN Digital\Macros", "IsVisibleAutotransferBtn", "")
         Dim intrayEnabled As String = Registry.GetValue("HKEY_CURRENT_USER\Software\OBSALIN Digital\Macros", "IsVisibleIntrayBtn", "")
         Dim searchEnabled As String = Registry.GetValue("HKEY_CURRENT_USER\Software\OBSALIN Digital\Macros", "IsVisibleSearchBtn", "")
         Dim configEnabled As String = Registry.GetValue("HKEY_CURRENT_USER\Software\OBSALIN Digital\Macros", "IsVisibleConfigBtn", "")
 
-        If (archiveEnabled <> "0" And (autoTransferEnabled <> "0" Or intrayEnabled <> "0" Or searchEnabled <> "0" Or configEnabled <> "0")) Then
+        If (archiveEnabled <> "0" And (autoTransferEnabled <> "0" Or intrayEnabled = "1" Or searchEnabled <> "0" Or configEnabled <> "0")) Then
             Return True
         Else
             Return False
@@ -198,8 +198,8 @@ Imports VB = Microsoft.VisualBasic
         Dim searchEnabled As String = Registry.GetValue("HKEY_CURRENT_USER\Software\OBSALIN Digital\Macros", "IsVisibleSearchBtn", "")
         Dim configEnabled As String = Registry.GetValue("HKEY_CURRENT_USER\Software\OBSALIN Digital\Macros", "IsVisibleConfigBtn", "")
 
-        ' Separator 2 shows only when auto transfer shows and at least one later value is not "0".
-        If (autoTransferEnabled <> "0" And (intrayEnabled <> "0" Or searchEnabled <> "0" Or configEnabled <> "0")) Then
+        ' Separator 2 shows only when auto transfer shows and at least one later button shows.
+        If (autoTransferEnabled <> "0" And (intrayEnabled = "1" Or searchEnabled <> "0" Or configEnabled <> "0")) Then
             Return True
         Else
             Return False
@@ -310,21 +310,26 @@ Imports VB = Microsoft.VisualBasic
         Select Case Control.Id
             Case "ButtonIntray"
                 ' The Bitmap constructor throws when the PNG file is missing beside the assembly.
-                Dim bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinMailbox.png")
-                Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                Using bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinMailbox.png")
+                    Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                End Using
             Case "ButtonSearch"
-                Dim bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinSearch.png")
-                Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                Using bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinSearch.png")
+                    Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                End Using
             Case "ButtonCfg"
-                Dim bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinConfig.png")
-                Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                Using bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinConfig.png")
+                    Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                End Using
             Case "ButtonTransfer"
-                Dim bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinArchive.png")
-                Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                Using bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinArchive.png")
+                    Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                End Using
             Case Else
                 ' Case Else serves ButtonAutoTransfer as well as any id not listed.
-                Dim bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinAutoArchive.png")
-                Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                Using bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinAutoArchive.png")
+                    Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                End Using
         End Select
     End Function
 
@@ -426,6 +431,8 @@ Imports VB = Microsoft.VisualBasic
         first = ""
         If (pos > 0) Then
             first = Left(sResultout, pos - 1)
+        Else
+            Return sResultout
         End If
         first = first + sParam1
         first = first + (Right(sResultout, Len(sResultout) - (pos + 1)))
@@ -447,6 +454,8 @@ Imports VB = Microsoft.VisualBasic
         first = ""
         If (pos > 0) Then
             first = Left(sResultout, pos - 1)
+        Else
+            Return sResultout
         End If
         first = first + sParam1
         first = first + (Right(sResultout, Len(sResultout) - (pos + 1)))

@@ -390,6 +390,8 @@ Public Class Outladdin
         OBSALINGetIniEntry1 = Nothing
         If nPos > 0 Then
             OBSALINGetIniEntry1 = Left(sTmpDefault, (nPos - 1))
+        Else
+            Return Replace(sTmpDefault, "\n", vbCrLf)
         End If
         OBSALINGetIniEntry1 = OBSALINGetIniEntry1 + sParam1
         OBSALINGetIniEntry1 = OBSALINGetIniEntry1 + Right(sTmpDefault, Len(sTmpDefault) - (nPos + 1))
@@ -421,6 +423,8 @@ Public Class Outladdin
         OBSALINGetIniEntry1W = ""
         If nPos > 0 Then
             OBSALINGetIniEntry1W = Left(sTmpDefault, (nPos - 1))
+        Else
+            Return sTmpDefault
         End If
         OBSALINGetIniEntry1W = OBSALINGetIniEntry1W + sParam1
         OBSALINGetIniEntry1W = OBSALINGetIniEntry1W + Right(sTmpDefault, Len(sTmpDefault) - (nPos + 1))
@@ -712,6 +716,10 @@ Public Class Outladdin
             w_log("Return with error -2, exit function")
             Exit Function
         End If
+        If myOutlSelection.Count = 0 Then
+            w_log("Nothing selected -> exit function")
+            Exit Function
+        End If
 
         ' To much entries selected?
         If myOutlSelection.Count > 200 Then
@@ -970,6 +978,11 @@ Skip_No_Mail_Item:
                                 Exit Do
                             End If
                         Loop While iMsgBoxResult = vbYes
+                        If iMsgBoxResult = vbNo Then
+                            w_log("Waiting stopped by the user -> abort, skip the remaining items")
+                            r.Abort()
+                            Exit For
+                        End If
 
                         w_log("Return from http function")
                         retscript = r.ResponseText
@@ -1025,11 +1038,11 @@ Skip_No_Mail_Item:
         sParam1 = URLEncode(objOutlook.ActiveExplorer().Caption)
         sParam2 = "outlook"
         If Mode = 3 Then
-            sParam3 = "archive"
+            sParam3 = "autosave"
         ElseIf Mode = 2 Then
             sParam3 = "intray"
         Else
-            sParam3 = "autosave"
+            sParam3 = "archive"
         End If
         sPort = Registry.GetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "socketserverport", "")
 
@@ -1130,8 +1143,9 @@ ERR_TRANSFER:
     ''' Asks the client for the Outlook filing configuration and caches the flag, format and prefix
     ''' in fields. Returns 2 when the check is skipped, 1 when the dialog was only opened and 0
     ''' after a silent read. On failure it returns -1 when the interface is off, -2 when the ping
-    ''' timed out, -3 when the client is not running or unreachable, and -4 when the reply does not
-    ''' start with OK. Callers treat any negative value as a reason to stop.
+    ''' timed out or the user stopped waiting for the reply, -3 when the client is not running or
+    ''' unreachable, and -4 when the reply does not start with OK. Callers treat any negative value
+    ''' as a reason to stop.
     ''' </summary>
     Function ReadConfig(ByVal isVisible As Boolean) As Integer
 
@@ -1248,6 +1262,12 @@ ERR_TRANSFER:
                         Exit Do
                     End If
                 Loop While iMsgBoxResult = vbYes
+                If iMsgBoxResult = vbNo Then
+                    r.Abort()
+                    r = Nothing
+                    ReadConfig = -2
+                    Exit Function
+                End If
             End If
 
             retscript = r.ResponseText
@@ -1639,6 +1659,11 @@ ERR_GET_CONFIG:
                     Exit Do
                 End If
             Loop While iMsgBoxResult = vbYes
+            If iMsgBoxResult = vbNo Then
+                w_log("Waiting stopped by the user -> abort")
+                r.Abort()
+                GoTo NoTransfer
+            End If
 
             retscript = r.ResponseText
 

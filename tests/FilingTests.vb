@@ -28,7 +28,7 @@ Public Class FilingTests
             Assert.False(File.Exists(Path.Combine(filed(1), "ObsalinMailAttachment_1.dat")))
             Dim subjects As String() = host.Folder("Inbox").Items.Cast(Of Outlook.MailItem)().Select(Function(m) m.Subject).ToArray()
             Assert.Equal(If(flag = "8", {}, {"[A] Offer", "[A] Invoice"}), subjects)
-            Assert.True(host.Served("activate: Inbox - Mailbox - Outlook | outlook |"))
+            Assert.True(host.Served("activate: Inbox - Mailbox - Outlook | outlook | " & mode))
         End Using
     End Sub
 
@@ -116,6 +116,23 @@ Public Class FilingTests
     End Sub
 
     <Fact>
+    Public Sub TransferEndsWhenTheUserStopsWaitingForTheFiling()
+        Using host As New Host()
+            host.Connect()
+            host.Mail("Offer")
+            host.Addin.ArchivTransfer(New RibbonControl("ButtonTransfer"))
+            Dim silent As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            silent.Start()
+            Registry.SetValue(Host.Prefs, "socketserverport", CStr(CType(silent.LocalEndpoint, Net.IPEndPoint).Port))
+            Registry.SetValue(Host.Macros, "HttpWaitTime", "1")
+            host.Dialogs.Answer = "No"
+            host.Addin.ArchivTransfer(New RibbonControl("ButtonTransfer"))
+            silent.Stop()
+            Assert.Contains("E-mail filing has not finished", host.Dialogs.Shown)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SelectionChecks()
         Using host As New Host("0", "[A]")
             host.Connect()
@@ -128,6 +145,7 @@ Public Class FilingTests
             Assert.Empty(host.Filed("archive"))
 
             host.App.ActiveExplorer().ClearSelection()
+            host.Addin.ArchivTransfer(New RibbonControl("ButtonTransfer"))
             Registry.SetValue(Host.Macros, "Outlook_DoNotSavePrefixMails", "1")
             host.Mail("[A] Offer")
             host.App.ActiveExplorer().AddToSelection(host.Folder("Inbox"))

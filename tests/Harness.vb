@@ -87,11 +87,13 @@ Public Class Host
 End Class
 
 ''' <summary>
-''' Answers every message box and notes every form that opens (under Xvfb each MsgBox is a form in
-''' Application.OpenForms): "caption: text" for each.
+''' Answers every message box, with its first button or the one named Answer, and notes every form
+''' that opens (under Xvfb each MsgBox is a form in Application.OpenForms): "caption: text" for each.
 ''' </summary>
 Public Class Dialogs
     Implements IDisposable
+
+    Public Answer As String
 
     Private ReadOnly seen As New List(Of String)
     Private ReadOnly handled As New HashSet(Of Form)
@@ -127,7 +129,7 @@ Public Class Dialogs
                     seen.Add(form.Text & ": " & text)
                 End SyncLock
                 If message IsNot Nothing Then
-                    Dim button As Button = form.Controls.OfType(Of Button)().First()
+                    Dim button As Button = form.Controls.OfType(Of Button)().OrderBy(Function(b) b.Text.Replace("&", "") <> Answer).First()
                     form.BeginInvoke(New Action(AddressOf button.PerformClick))
                 End If
             Next

@@ -65,8 +65,10 @@ Namespace WinHttp
             Return True
         End Function
 
+        ''' <summary>Raises E_PENDING, as the COM object does, while the reply is not in.</summary>
         Public ReadOnly Property ResponseText As String
             Get
+                If pending IsNot Nothing AndAlso Not pending.IsCompleted Then Throw New Runtime.InteropServices.COMException("The data necessary to complete this operation is not yet available.", &H8000000A)
                 Return If(pending IsNot Nothing AndAlso pending.Status = TaskStatus.RanToCompletion, pending.Result, "")
             End Get
         End Property
