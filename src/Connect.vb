@@ -18,11 +18,11 @@ Imports VB = Microsoft.VisualBasic
 
     Private StartTimer As System.Timers.Timer
     Private applicationObject As Microsoft.Office.Interop.Outlook.Application
-    Dim X As Outladdin
+    Dim addin As Outladdin
 
     Public Sub New()
-        ' X is built in the constructor, so it exists before Outlook calls OnConnection.
-        X = New Outladdin
+        ' addin is built in the constructor, so it exists before Outlook calls OnConnection.
+        addin = New Outladdin
     End Sub
 
     Public Sub OnBeginShutdown(ByRef custom As System.Array) Implements IDTExtensibility2.OnBeginShutdown
@@ -38,7 +38,7 @@ Imports VB = Microsoft.VisualBasic
     Public Sub OnDisconnection(ByVal RemoveMode As Extensibility.ext_DisconnectMode, ByRef custom As System.Array) Implements IDTExtensibility2.OnDisconnection
         ' StartTimer is created only in OnConnection, so this relies on OnConnection having run
         ' first.
-        X.uninit(applicationObject)
+        addin.uninit(applicationObject)
         StartTimer.Stop()
         StartTimer.Dispose()
     End Sub
@@ -63,7 +63,7 @@ Imports VB = Microsoft.VisualBasic
         ' CreateSubKey opens the key if it exists and creates it otherwise, so the key is present
         ' before startfinished runs.
         Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\OBSALIN Digital\Obsalin32.1\Macros")
-        X.startfinished(applicationObject)
+        addin.startfinished(applicationObject)
     End Sub
 
     Public Structure GdiplusStartupInput
@@ -310,43 +310,43 @@ Imports VB = Microsoft.VisualBasic
         Select Case Control.Id
             Case "ButtonIntray"
                 ' The Bitmap constructor throws when the PNG file is missing beside the assembly.
-                Using bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinMailbox.png")
-                    Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                Using bmpImage As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinMailbox.png")
+                    Return PictureDispConverter.ToIPictureDisp(bmpImage)
                 End Using
             Case "ButtonSearch"
-                Using bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinSearch.png")
-                    Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                Using bmpImage As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinSearch.png")
+                    Return PictureDispConverter.ToIPictureDisp(bmpImage)
                 End Using
             Case "ButtonCfg"
-                Using bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinConfig.png")
-                    Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                Using bmpImage As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinConfig.png")
+                    Return PictureDispConverter.ToIPictureDisp(bmpImage)
                 End Using
             Case "ButtonTransfer"
-                Using bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinArchive.png")
-                    Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                Using bmpImage As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinArchive.png")
+                    Return PictureDispConverter.ToIPictureDisp(bmpImage)
                 End Using
             Case Else
                 ' Case Else serves ButtonAutoTransfer as well as any id not listed.
-                Using bmpSmiley As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinAutoArchive.png")
-                    Return PictureDispConverter.ToIPictureDisp(bmpSmiley)
+                Using bmpImage As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ObsalinAutoArchive.png")
+                    Return PictureDispConverter.ToIPictureDisp(bmpImage)
                 End Using
         End Select
     End Function
 
     Public Sub ShowConfigDlg(ByVal Control As IRibbonControl)
-        X.objConfigButton_Click(True)
+        addin.objConfigButton_Click(True)
     End Sub
     Public Sub AutoTransfer(ByVal Control As IRibbonControl)
-        X.objAutoSaveButton_Click(True)
+        addin.objAutoSaveButton_Click(True)
     End Sub
     Public Sub IntrayTransfer(ByVal Control As IRibbonControl)
-        X.objPostboxButton_Click(True)
+        addin.objPostboxButton_Click(True)
     End Sub
     Public Sub ArchivTransfer(ByVal Control As IRibbonControl)
-        X.objCBButton_Click(True)
+        addin.objCBButton_Click(True)
     End Sub
     Public Sub StartSearch(ByVal Control As IRibbonControl)
-        X.objSearchButton_Click(True)
+        addin.objSearchButton_Click(True)
     End Sub
 
     ''' <summary>
@@ -559,15 +559,15 @@ Imports VB = Microsoft.VisualBasic
     ''' </summary>
     Public Sub WriteLogfile(ByVal sTxt As String)
         Dim sFile As String
-        Dim lastBack As IO.StreamWriter
+        Dim logWriter As IO.StreamWriter
         sFile = System.IO.Path.GetTempPath()
         If InStr(sFile, Chr(0)) > 0 Then
             sFile = Left(sFile, InStr(sFile, Chr(0)) - 1)
         End If
         sFile = sFile + "ZalteVex.log"
-        lastBack = New IO.StreamWriter(sFile)
-        lastBack.WriteLine(sTxt)
-        lastBack.Flush()
-        lastBack.Close()
+        logWriter = New IO.StreamWriter(sFile)
+        logWriter.WriteLine(sTxt)
+        logWriter.Flush()
+        logWriter.Close()
     End Sub
 End Class
