@@ -96,12 +96,11 @@ Imports VB = Microsoft.VisualBasic
     End Function
 
     Public Function GetRibbonXML() As String
-        Dim xml As String
         ' Office matches each onAction, getLabel, getImage, getScreentip and getVisible name to a
         ' public member of this class at run time, so renaming a method breaks its button without
         ' a compile error. The control ids here are the keys matched in GetLabel, GetScreentip and
         ' GetImage.
-        xml = "<customUI xmlns=""http://schemas.microsoft.com/office/2006/01/customui"">" &
+        Return "<customUI xmlns=""http://schemas.microsoft.com/office/2006/01/customui"">" &
                 "<ribbon>" &
                 "<tabs>" &
                 "<tab id=""CustomTab"" label=""OBSALIN"">" &
@@ -120,7 +119,6 @@ Imports VB = Microsoft.VisualBasic
                 "</tabs>" &
                 "</ribbon>" &
                 "</customUI>"
-        Return xml
     End Function
 
     ''' <summary>
@@ -240,7 +238,6 @@ Imports VB = Microsoft.VisualBasic
     Public Function GetLabel(ByVal Control As IRibbonControl) As String
         Dim IniLanguage As String
         Dim strlabel As String
-        Dim sDefault As String
         ' language.ini is read from this assembly's folder. Its section is the language name and
         ' its key is specific to each control.
         IniLanguage = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\language.ini"
@@ -248,23 +245,17 @@ Imports VB = Microsoft.VisualBasic
         strlabel = ""
         Select Case Control.Id
             Case "ButtonCfg"
-                sDefault = OBSALINGetIniEntryW(IniLanguage, Language, "OL_ObsalinConfig", "Configuration")
-                strlabel = sDefault.ToString
+                strlabel = OBSALINGetIniEntryW(IniLanguage, Language, "OL_ObsalinConfig", "Configuration")
             Case "ButtonIntray"
-                sDefault = OBSALINGetIniEntryW(IniLanguage, Language, "PostboxTransfer", "Intray")
-                strlabel = sDefault.ToString
+                strlabel = OBSALINGetIniEntryW(IniLanguage, Language, "PostboxTransfer", "Intray")
             Case "ButtonSearch"
-                sDefault = OBSALINGetIniEntryW(IniLanguage, Language, "SearchTitle", "Search")
-                strlabel = sDefault.ToString
+                strlabel = OBSALINGetIniEntryW(IniLanguage, Language, "SearchTitle", "Search")
             Case "ButtonTransfer"
-                sDefault = OBSALINGetIniEntryW(IniLanguage, Language, "ArchiveTransfer", "Repository")
-                strlabel = sDefault.ToString
+                strlabel = OBSALINGetIniEntryW(IniLanguage, Language, "ArchiveTransfer", "Repository")
             Case "ButtonAutoTransfer"
-                sDefault = OBSALINGetIniEntryW(IniLanguage, Language, "AutomaticTransfer", "Auto Transfer")
-                strlabel = sDefault.ToString
+                strlabel = OBSALINGetIniEntryW(IniLanguage, Language, "AutomaticTransfer", "Auto Transfer")
             Case "ObsalinGroup"
-                sDefault = OBSALINGetIniEntryW(IniLanguage, Language, "ObsalinConnection", "OBSALIN Connector")
-                strlabel = sDefault.ToString
+                strlabel = OBSALINGetIniEntryW(IniLanguage, Language, "ObsalinConnection", "OBSALIN Connector")
             ' Any id not listed gets an empty label.
             Case Else
         End Select
@@ -279,28 +270,22 @@ Imports VB = Microsoft.VisualBasic
     Public Function GetScreentip(ByVal Control As IRibbonControl) As String
         Dim IniLanguage As String
         Dim strlabel As String
-        Dim sDefault As String
         IniLanguage = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\language.ini"
         Dim Language As String = ObsalinGetMacroLanguageJC()
         strlabel = ""
         Select Case Control.Id
             Case "ButtonCfg"
-                sDefault = OBSALINGetIniEntryW(IniLanguage, Language, "OL_ObsalinConfig_ST", "Configuration")
-                strlabel = sDefault.ToString
+                strlabel = OBSALINGetIniEntryW(IniLanguage, Language, "OL_ObsalinConfig_ST", "Configuration")
             Case "ButtonIntray"
-                sDefault = OBSALINGetIniEntryW(IniLanguage, Language, "IntrayTransfer_ST", "File to OBSALIN Mailbox")
-                strlabel = sDefault.ToString
+                strlabel = OBSALINGetIniEntryW(IniLanguage, Language, "IntrayTransfer_ST", "File to OBSALIN Mailbox")
             Case "ButtonSearch"
-                sDefault = OBSALINGetIniEntryW(IniLanguage, Language, "ArchiveSearch_ST", "OBSALIN Search")
-                strlabel = sDefault.ToString
+                strlabel = OBSALINGetIniEntryW(IniLanguage, Language, "ArchiveSearch_ST", "OBSALIN Search")
             Case "ButtonTransfer"
-                sDefault = OBSALINGetIniEntryW(IniLanguage, Language, "ArchiveTransfer_ST", "Transfer to OBSALIN")
-                strlabel = sDefault.ToString
+                strlabel = OBSALINGetIniEntryW(IniLanguage, Language, "ArchiveTransfer_ST", "Transfer to OBSALIN")
             Case "ButtonAutoTransfer"
                 ' The auto transfer screentip reads the same key and default as its label, so both
                 ' show the same text.
-                sDefault = OBSALINGetIniEntryW(IniLanguage, Language, "AutomaticTransfer", "Auto Transfer")
-                strlabel = sDefault.ToString
+                strlabel = OBSALINGetIniEntryW(IniLanguage, Language, "AutomaticTransfer", "Auto Transfer")
             Case Else
         End Select
         Return strlabel
@@ -355,7 +340,6 @@ Imports VB = Microsoft.VisualBasic
     ''' </summary>
     Public Function ObsalinGetMacroLanguage() As String
         Dim lang As String
-        Dim sLang As String
         lang = Registry.GetValue("HKEY_CURRENT_USER\Software\OBSALIN Digital\Macros", "Language", "")
         ' Registry.GetValue returns Nothing when the key itself is missing. Nothing compares equal
         ' to "" in VB, so that case also moves on to the next location.
@@ -368,8 +352,7 @@ Imports VB = Microsoft.VisualBasic
                 End If
             End If
         End If
-        sLang = lang
-        Return sLang
+        Return lang
     End Function
 
     Public Function OBSALINGetIniEntry(ByVal IniFile As String, ByVal IniSection As String, ByVal IniKey As String, ByVal sDefault As String) As String
@@ -462,18 +445,18 @@ Imports VB = Microsoft.VisualBasic
         Return (first)
     End Function
     ''' <summary>
-    ''' key holds a raw root-key handle value: -2147483647 is &amp;H80000001 (HKEY_CURRENT_USER) and
-    ''' -2147483646 is &amp;H80000002 (HKEY_LOCAL_MACHINE). Any other key value, a missing key or a
-    ''' missing value returns the sentinel "NoRegistryEntry", which callers compare against.
+    ''' key holds a root-key handle value, HKEY_CURRENT_USER or HKEY_LOCAL_MACHINE. Any other key
+    ''' value, a missing key or a missing value returns the sentinel "NoRegistryEntry", which
+    ''' callers compare against.
     ''' </summary>
     Public Function ObsalinReadRegistry(ByVal key As Long, ByVal SubKey As String, ByVal RegString As String) As String
         Dim Result As String
         Dim ret As Object = Nothing
         Result = "NoRegistryEntry"
 
-        If (key = -2147483647&) Then
+        If (key = HKEY_CURRENT_USER) Then
             ret = Registry.GetValue("HKEY_CURRENT_USER\" & SubKey, RegString, Nothing)
-        ElseIf (key = -2147483646&) Then
+        ElseIf (key = HKEY_LOCAL_MACHINE) Then
             ret = Registry.GetValue("HKEY_LOCAL_MACHINE\" & SubKey, RegString, Nothing)
         End If
         If (ret Is Nothing) Then
@@ -492,14 +475,11 @@ Imports VB = Microsoft.VisualBasic
         'HKEY_LOCAL_MACHINE, "Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language", value
         Dim langCode As String
         Dim lang As String
-        Dim sLang As String
-        ' &H80000001 is a 32-bit Integer literal equal to -2147483647, so after widening to Long
-        ' it matches the first branch of ObsalinReadRegistry.
-        lang = ObsalinReadRegistry(&H80000001, "Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
+        lang = ObsalinReadRegistry(HKEY_CURRENT_USER, "Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
         If (lang = "NoRegistryEntry") Then
-            lang = ObsalinReadRegistry(&H80000002, "Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
+            lang = ObsalinReadRegistry(HKEY_LOCAL_MACHINE, "Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
             If (lang = "NoRegistryEntry") Then
-                lang = ObsalinReadRegistry(&H80000002, "Software\Wow6432Node\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
+                lang = ObsalinReadRegistry(HKEY_LOCAL_MACHINE, "Software\Wow6432Node\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
             End If
         End If
         langCode = lang
@@ -550,8 +530,7 @@ Imports VB = Microsoft.VisualBasic
             Case "ru"
                 lang = "RUSSIAN"
         End Select
-        sLang = lang
-        Return sLang
+        Return lang
     End Function
     ''' <summary>
     ''' New StreamWriter(path) overwrites an existing file, so ZalteVex.log in the temp folder holds
