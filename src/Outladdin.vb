@@ -360,9 +360,8 @@ Public Class Outladdin
     ''' than 499 characters are cut to fit the buffer.
     ''' </summary>
     Function OBSALINGetIniEntryW(ByVal IniFile As String, ByVal IniSection As String, ByVal IniKey As String, ByVal sDefault As String) As String
-        Dim rc As Integer
         Dim sb As System.Text.StringBuilder = New System.Text.StringBuilder(500)
-        rc = GetPrivateProfileString(IniSection, IniKey, sDefault, sb, sb.Capacity, IniFile)
+        GetPrivateProfileString(IniSection, IniKey, sDefault, sb, sb.Capacity, IniFile)
         OBSALINGetIniEntryW = sb.ToString()
         OBSALINGetIniEntryW = Replace(OBSALINGetIniEntryW, "\n", vbCrLf)
     End Function
@@ -406,14 +405,12 @@ Public Class Outladdin
     ''' </summary>
     Function OBSALINGetIniEntry1W(ByVal IniFile As String, ByVal IniSection As String, ByVal IniKey As String, ByVal sDefault As String, ByVal sParam1 As String) As String
 
-        Dim st As String
-        Dim rc As Integer
         Dim sTmpDefault As String
         Dim nPos As Integer
         Dim sb As System.Text.StringBuilder = New System.Text.StringBuilder(500)
 
 
-        rc = GetPrivateProfileString(IniSection, IniKey, sDefault, sb, sb.Capacity, IniFile)
+        GetPrivateProfileString(IniSection, IniKey, sDefault, sb, sb.Capacity, IniFile)
 
 
         sTmpDefault = sb.ToString()
@@ -587,8 +584,6 @@ Public Class Outladdin
                 sTmp = "ITALIAN"
             Case "nl"
                 sTmp = "DUTCH"
-            Case "da"
-                sTmp = "DANISH"
             Case "es"
                 sTmp = "SPANISH"
             Case "id"
@@ -619,13 +614,11 @@ Public Class Outladdin
 
     Function GetIniFilePath() As String
 
-        Dim sTmp As String
         Dim sPath As String
 
         sPath = System.Reflection.Assembly.GetExecutingAssembly().Location
         sPath = IO.Path.GetDirectoryName(sPath)
-        sTmp = sPath & "\language.ini"
-        GetIniFilePath = sTmp
+        GetIniFilePath = sPath & "\language.ini"
 
     End Function
 
@@ -1095,8 +1088,6 @@ ERR_TRANSFER:
     ''' becomes %C3%BC.
     ''' </summary>
     Function URLEncode(str As String) As String
-        Dim sTmp As String
-
         If System.Environment.Is64BitOperatingSystem = True Then
             w_log("64 bit system found")
             URLEncode = System.Uri.EscapeDataString(str)
@@ -1104,9 +1095,8 @@ ERR_TRANSFER:
             Dim sc As New MSScriptControl.ScriptControl
             w_log("No 64 bit system found")
             sc.Language = "JScript"
-            sTmp = sc.Run("encodeURIComponent", str).ToString
+            URLEncode = sc.Run("encodeURIComponent", str).ToString
             sc = Nothing
-            URLEncode = sTmp
         End If
     End Function
 
@@ -1118,23 +1108,23 @@ ERR_TRANSFER:
 
         Dim i As Integer
         Dim iChar As Integer
-        Dim sNewAppName As String = ""
+        Dim sEncoded As String = ""
 
         For i = 1 To Len(str)
             iChar = Asc(Mid(str, i, 1))
 
             If ((iChar < 48) Or (iChar > 57)) And ((iChar < 65) Or (iChar > 90)) And ((iChar < 97) Or (iChar > 122)) Then
                 If iChar = 182 Then
-                    sNewAppName = sNewAppName & "%C2%" & Hex(iChar)
+                    sEncoded = sEncoded & "%C2%" & Hex(iChar)
                 Else
-                    sNewAppName = sNewAppName & "%" & Hex(iChar)
+                    sEncoded = sEncoded & "%" & Hex(iChar)
                 End If
             Else
-                sNewAppName = sNewAppName & Chr(iChar)
+                sEncoded = sEncoded & Chr(iChar)
             End If
         Next i
 
-        URLEncode1 = sNewAppName
+        URLEncode1 = sEncoded
 
 
     End Function
@@ -1388,7 +1378,7 @@ ERR_GET_CONFIG:
         Dim iMsgBoxResult As Long
         Dim iTimeout As Integer
         Dim retscript As String
-        Dim bFunctionResult As Integer
+        Dim iPingResult As Integer
         Dim iReadJavaTimeOut As Integer
         Dim sTempFolder As String
         Dim sTempFileName As String
@@ -1454,13 +1444,13 @@ ERR_GET_CONFIG:
             sPort = Registry.GetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "socketserverport", "")
             If sPort = "0" Then
                 w_log("Port = 0 -> not startet")
-                bFunctionResult = 0
+                iPingResult = 0
             Else
                 w_log("Call function PingObsalin, Port = " & sPort)
-                bFunctionResult = PingObsalin(sPort)
+                iPingResult = PingObsalin(sPort)
             End If
 
-            If bFunctionResult = 0 Then
+            If iPingResult = 0 Then
                 iMsgBoxResult = MsgBox(OBSALINGetIniEntryW(sIni, sLang, "MailSent", "You have sent an e-mail. Please start the OBSALIN client to enable filing."),
                                        vbYesNoCancel, "OBSALIN Transfer")
                 ' Cancel drops only this item, while No turns auto-filing off for the rest of the
@@ -1480,7 +1470,7 @@ ERR_GET_CONFIG:
                     ' vbNo = 7
                     If iMsgBoxResult = vbNo Then Exit Sub
                 End If
-            ElseIf bFunctionResult = 1 Then
+            ElseIf iPingResult = 1 Then
                 iMsgBoxResult = MsgBox(OBSALINGetIniEntryW(sIni, sLang, "ELOisBusy2", "The OBSALIN client is busy. Do you want to keep waiting?"),
                                        vbYesNoCancel, "OBSALIN Transfer")
                 If iMsgBoxResult = vbCancel Then Exit Sub
@@ -1749,7 +1739,7 @@ NoTransfer:
         Dim iTimeout As Integer
         Dim retscript As String
         Dim searchSelection As String
-        Dim sTemp As Outlook.Selection
+        Dim objSelection As Outlook.Selection
         Dim r As WinHttp.WinHttpRequest
 
         sLang = ObsalinGetMacroLanguageJC()
@@ -1786,8 +1776,8 @@ NoTransfer:
 
             ' The first selected item's EntryID is passed only when two or more items are
             ' selected. With one or none, param2 is empty.
-            sTemp = objOutlook.ActiveExplorer().Selection
-            If sTemp.Count < 2 Then
+            objSelection = objOutlook.ActiveExplorer().Selection
+            If objSelection.Count < 2 Then
                 searchSelection = ""
             Else
                 searchSelection = URLEncode(objOutlook.ActiveExplorer().Selection(1).EntryID.ToString)
@@ -1958,7 +1948,7 @@ ERR_NO_ANSWER:
         Dim ext As Integer
         Dim beg As Integer
         Dim myOutlAttFile As Outlook.Attachment
-        Dim AttFilename As String
+        Dim AttFileExt As String
 
         Dim AttRuntimeDir As String
         Dim i As Long
@@ -2041,7 +2031,7 @@ ERR_NO_ANSWER:
             ext = InStrRev(sFilename, ".")
 
             'compose the used file extension
-            AttFilename = Mid(sFilename, ext + 1, Len(sFilename) - ext)
+            AttFileExt = Mid(sFilename, ext + 1, Len(sFilename) - ext)
 
             w_log("SaveAsFile, file name= " + AttRuntimeDir + "ObsalinMailAttachment_" + CStr(i) + ".dat")
             myOutlAttFile.SaveAsFile(AttRuntimeDir & "ObsalinMailAttachment_" & i & ".dat")
@@ -2066,7 +2056,7 @@ ERR_NO_ANSWER:
             bw.WriteLine("  ""subject"": """ & EscapeJsonString(OutlItem.Subject) & """,")
             bw.WriteLine("  ""fileName"": """ & EscapeJsonString(sFilename) & """,")
             bw.WriteLine("  ""displayName"": """ & EscapeJsonString(myOutlAttFile.DisplayName.ToString()) & """,")
-            bw.WriteLine("  ""ext"": """ & AttFilename & """")
+            bw.WriteLine("  ""ext"": """ & AttFileExt & """")
             bw.WriteLine("}")
             bw.Close()
 
