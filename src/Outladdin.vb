@@ -1641,6 +1641,7 @@ ERR_GET_CONFIG:
             r.Open("GET", sUrl, True)
             r.Send()
 
+            iMsgBoxResult = 0
             Do
                 If r.WaitForResponse(iTimeout) = False Then
                     iMsgBoxResult = MsgBox(OBSALINGetIniEntryW(sIni, sLang, "WaitForMail", "E-mail filing has not finished. Do you want to keep waiting?"),

@@ -70,7 +70,7 @@ Public Class FilingTests
 
     <Fact>
     Public Sub SentMailIsFiledFromSentItemsAndAdditionalFolders()
-        Using host As New Host("64")
+        Using host As New Host("64", "[S]")
             host.App.GetNamespace("MAPI").Folders("Mailbox").Folders.Add("Sent Archive")
             Registry.SetValue(Host.Macros, "Outlook_SaveSentMail", "1")
             Registry.SetValue(Host.Macros, "AdditionalSentMail_FolderPath", "\\Mailbox\Sent Archive")
@@ -84,6 +84,26 @@ Public Class FilingTests
             Registry.SetValue(Host.Macros, "Outlook_SaveSentMail", "0")
             host.NewMail("Reminder").Send()
             Assert.Equal(2, host.Filed("autosave").Length)
+
+            ' The first ping gets no answer within its 20 s; No on the busy prompt goes on with the filing.
+            Registry.SetValue(Host.Macros, "Outlook_SaveSentMail", "1")
+            Dim held As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            held.Start()
+            Registry.SetValue(Host.Prefs, "socketserverport", CStr(CType(held.LocalEndpoint, Net.IPEndPoint).Port))
+            Dim ping As Threading.Tasks.Task(Of Net.Sockets.TcpClient) = Threading.Tasks.Task.Run(
+                Function()
+                    Dim first As Net.Sockets.TcpClient = held.AcceptTcpClient()
+                    Registry.SetValue(Host.Prefs, "socketserverport", CStr(host.Client.Port))
+                    Return first
+                End Function)
+            host.Dialogs.Answer = "No"
+            Dim late As Outlook.MailItem = host.NewMail("Late")
+            late.Send()
+            ping.Result.Close()
+            held.Stop()
+            Assert.Contains("The OBSALIN client is busy", host.Dialogs.Shown)
+            Assert.Equal(3, host.Filed("autosave").Length)
+            Assert.Equal("[S] Late", late.Subject)
         End Using
     End Sub
 
